@@ -142,6 +142,8 @@ Partial Public Class StReports
         Dim ZoneTotalTransactionVAT As Double
         Dim ZoneTotalTransactionVATable As Double
         Dim rowGraph As DataRow
+        ' Rows and payments are matched on TransactionKey; the report by time keys both by SaleDate.
+        Dim KeyColumn As String = If(dtTable.Columns.Contains("TransactionKey"), "TransactionKey", "SaleDate")
         For i = 0 To PayTypeList.Rows.Count - 1
             ShopTotalPayTypeTotal(i) = 0
             ShopTotalPayTypeDiscountTotal(i) = 0
@@ -715,7 +717,7 @@ Partial Public Class StReports
                 For cnt = 0 To PayTypeData.Rows.Count - 1
 
                     If PayTypeData.Rows(cnt).Item("PayTypeID") = PayTypeList.Rows(i).Item("PayTypeID") _
-                    And dtTable.Rows(j).Item("TransactionKey").ToString = PayTypeData.Rows(cnt).Item("TransactionKey").ToString Then
+                    And dtTable.Rows(j).Item(KeyColumn).ToString = PayTypeData.Rows(cnt).Item(KeyColumn).ToString Then
                         ' Payments of a receipt whose status is not 2 are shown in red but kept
                         ' out of every total. PaySum and PayMoreThanPrice still include them,
                         ' which is why the difference cell below prints a dash for such receipts.
