@@ -325,7 +325,7 @@ Partial Public Class StReports
                 ",SUM(c.RetailPrice) AS RetailPrice, SUM(c.SalePrice) AS SalePrice,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount" & _
                 ",SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount" & _
                 ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & StrVoucher & _
-                " FROM OrderTransaction a, DummySaleSummary c " & DummyTable & _
+                " FROM (OrderTransaction a, DummySaleSummary c) " & DummyTable & _
                 " where a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID" & _
                 " group by WEEKDAY(a.SaleDate) Order By WEEKDAY(a.SaleDate)"
 
@@ -339,7 +339,7 @@ Partial Public Class StReports
                     ",SUM(c.RetailPrice) AS RetailPrice, SUM(c.SalePrice) AS SalePrice,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount" & _
                     ",SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount" & _
                     ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & StrVoucher & _
-                    " FROM OrderTransaction a, DummySaleSummary c " & DummyTable & _
+                    " FROM (OrderTransaction a, DummySaleSummary c) " & DummyTable & _
                     " where a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID" & _
                     " group by HOUR(a.OpenTime) Order By HOUR(a.OpenTime)"
 
