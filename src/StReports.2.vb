@@ -106,7 +106,7 @@ Partial Public Class StReports
         tmpDataTable = objDB.List(SQL, objCnn)
 
         SQL1 = "select * from BankName where 0=1"
-        PayTypeList = GetSalePayType(ShopID.ToString, StartDate, EndDate, objCnn)
+        PayTypeList = GetSalePayType(ShopIDList, StartDate, EndDate, objCnn)
 
         DummyTable = ""
         StrVoucher = ""
