@@ -709,7 +709,7 @@ Partial Public Class StReports
             prepaidAmountByTrans = 0
             PayMoreThanPrice = 0
             ' For each pay type, the payments are scanned for rows with the same PayTypeID and the
-            ' same TransactionKey, compared as text. Each match appends its own cell, so the cells
+            ' same KeyColumn value, compared as text. Each match appends its own cell, so the cells
             ' line up with the pay type columns only when there is at most one payment row per pay
             ' type and transaction. A pay type with no match gets a dash.
             For i = 0 To PayTypeList.Rows.Count - 1
