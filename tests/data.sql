@@ -2,7 +2,8 @@
 -- shop 2 (computer 2) layout E; level 0 is the head office that ShopID 0 reads. VAT is 7%.
 -- Receipts (all DocType 8):
 --   T1 C1  2026-12-01 12:15 Hall     RC2612/000001  member 20 and voucher 5 discounts, a voided
---                                                   line, a free line; cash 225.00
+--                                                   line (quantity 0, no discount row), a free
+--                                                   line (ProductSetType -2); cash 225.00
 --   T2 C1  2026-12-01 19:40 Terrace  RC2612/000002  staff 12 and price promotion 20 discounts,
 --                                                   service charge 24.80 + VAT 1.74, full tax
 --                                                   invoice TX2612/000005; card 200.00 and
@@ -11,7 +12,7 @@
 --   T4 C1  2026-12-02 09:30 Hall     RC2612/000004  coupon 30 and bill discount 37, a package
 --                                                   (not in revenue 1) used; prepaid card 333.00
 --   T5 C1  2026-12-02 10:00 Hall     open bill, no receipt number yet
---   T1 C2  2026-12-01 13:00 Terrace  RE2612/000007  shop 2, VAT added on top, other percent 10
+--   T1 C2  2026-12-01 13:00 Terrace  receipt 7      shop 2, VAT added on top, other percent 10
 --                                                   and each product 5 discounts; cash 251.45
 
 INSERT INTO PropertyInfo VALUES (1, 0, 0, 0, 1);
