@@ -141,11 +141,10 @@ Partial Public Class StReports
                             End If
                             OrderHTML = OrderHTML.Append("<td align=""center"" class=""" + CBSmallTextClass + """>" + VATString + "</td></tr>")
 
-                            ' CBSmallTextClass still holds the class from the closing
-                            ' receipt's last item or payment row. It is "smallText" only when
-                            ' that receipt's TransactionStatusID is 2, so only those receipts
-                            ' add their service charge to the running totals.
-                            If CBSmallTextClass = "smallText" Then
+                            ' Only receipts whose TransactionStatusID is 2, read from the
+                            ' closing receipt's last row, add their service charge to the
+                            ' running totals.
+                            If dtTable.Rows(k - 1).Item("TransactionStatusID") = 2 Then
                                 ' With no transaction VAT, the whole service charge plus its
                                 ' VAT counts as gross only. Otherwise the charge is split:
                                 ' ServiceCharge goes to the before-VAT totals and
@@ -719,8 +718,7 @@ Partial Public Class StReports
                 OrderHTML = OrderHTML.Append("<td align=""center"" class=""" + CBSmallTextClass + """>" + VATString + "</td></tr>")
                 OrderHTML = OrderHTML.Append("<td></td></tr>")
 
-                ' In the closing block, status 2 is read directly from the last row instead of
-                ' from the text class.
+                ' As in the loop, status 2 is read from the last row.
                 If dtTable.Rows(k - 1).Item("TransactionStatusID") = 2 Then
                     If dtTable.Rows(k - 1).Item("TransactionVAT") = 0 Then
                         TotalVatableInclAmount += dtTable.Rows(k - 1).Item("ServiceCharge") + dtTable.Rows(k - 1).Item("ServiceChargeVAT")

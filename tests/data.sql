@@ -6,8 +6,8 @@
 --                                                   line (ProductSetType -2); cash 225.00
 --   T2 C1  2026-12-01 19:40 Terrace  RC2612/000002  staff 12 and price promotion 20 discounts,
 --                                                   service charge 24.80 + VAT 1.74, full tax
---                                                   invoice TX2612/000005; card 200.00 and
---                                                   voucher 74.54
+--                                                   invoice TX2612/000005, a voided last line;
+--                                                   card 200.00 and voucher 74.54
 --   T3 C1  2026-12-01 20:05 Hall     RC2612/000003  voided receipt (status 4); cash 100.00
 --   T4 C1  2026-12-02 09:30 Hall     RC2612/000004  coupon 30 and bill discount 37, a package
 --                                                   (not in revenue 1) used; prepaid card 333.00
@@ -57,6 +57,7 @@ INSERT INTO OrderDetail (TransactionID, ComputerID, OrderDetailID, ProductID, Or
   (1, 1, 4, 4, 1, -2, 1, 1, 50, 50),
   (2, 1, 1, 2, 1, 0, 1, 1, 120, 120),
   (2, 1, 2, 3, 1, 0, 1, 2, 80, 80),
+  (2, 1, 3, 4, 3, 0, 1, 0, 50, 50),
   (3, 1, 1, 1, 1, 0, 1, 1, 100, 100),
   (4, 1, 1, 5, 1, 5, 1, 1, 300, 300),
   (4, 1, 2, 4, 1, 0, 1, 2, 50, 50),
