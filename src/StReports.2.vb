@@ -120,7 +120,7 @@ Partial Public Class StReports
             " GROUP BY a.TransactionID,a.ComputerID,b.VATType,NoCustomer"
 
             objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport", objCnn)
-            objDB.sqlExecute("create table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
+            objDB.sqlExecute("create temporary table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
             objDB.sqlExecute("insert into DummySaleReport " & SQL, objCnn)
 
             If ReportByProduct = True Then
@@ -190,7 +190,7 @@ Partial Public Class StReports
 
                 objAll = objDB.List(SQL, objCnn)
                 objDB.sqlExecute("DROP TABLE IF EXISTS DummyPayment", objCnn)
-                objDB.sqlExecute("create table DummyPayment (PayTypeID int, PayTypeName varchar(100), PayAmount decimal(18,4), PaymentVAT decimal(18,4), IsSale tinyint, IsVAT tinyint, PrepaidDiscountPercent decimal(5,2), IsOtherReceipt tinyint NOT NULL default '0' )", objCnn)
+                objDB.sqlExecute("create temporary table DummyPayment (PayTypeID int, PayTypeName varchar(100), PayAmount decimal(18,4), PaymentVAT decimal(18,4), IsSale tinyint, IsVAT tinyint, PrepaidDiscountPercent decimal(5,2), IsOtherReceipt tinyint NOT NULL default '0' )", objCnn)
 
                 Return SaleReportDetails(LangID, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, objAll, tmpDataTable, DisplaySummary, objCnn)
             End If
@@ -208,7 +208,7 @@ Partial Public Class StReports
             SelectCriteria = "  AND a.TransactionStatusID=2"
         End If
         objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleSummary", objCnn)
-        objDB.sqlExecute("create table DummySaleSummary (TransactionID int, ComputerID int,Amount decimal(18,4),Price decimal(18,4),RetailPrice decimal(18,4),SalePrice decimal(18,4), MemberDiscount decimal(18,4), StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),VoucherDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4))", objCnn)
+        objDB.sqlExecute("create temporary table DummySaleSummary (TransactionID int, ComputerID int,Amount decimal(18,4),Price decimal(18,4),RetailPrice decimal(18,4),SalePrice decimal(18,4), MemberDiscount decimal(18,4), StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),VoucherDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummySaleSummary ADD PRIMARY KEY (TransactionID,ComputerID)", objCnn)
         SQL = "select a.TransactionID,a.ComputerID,SUM(b.Amount) AS Amount,SUM(c.TotalPrice) AS Price," & _
         "SUM(IF(b.ProductSetType >= 0, c.TotalRetailPrice, 0)) AS RetailPrice, SUM(c.SalePrice) " & _
@@ -225,7 +225,7 @@ Partial Public Class StReports
             ProductNotIn = "a.TransactionID,a.ComputerID"
             VoucherKey = "a.TransactionID,a.ComputerID"
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue", objCnn)
-            objDB.sqlExecute("create table DummyProductRevenue (TransactionID int, ComputerID int, TotalNotInRevenue1 decimal(18,4))", objCnn)
+            objDB.sqlExecute("create temporary table DummyProductRevenue (TransactionID int, ComputerID int, TotalNotInRevenue1 decimal(18,4))", objCnn)
             objDB.sqlExecute("ALTER TABLE DummyProductRevenue ADD INDEX DummyRevenueIndex (TransactionID,ComputerID)", objCnn)
             SQL = "select " & ProductNotIn & ",SUM(c.SalePrice) AS TotalNotInRevenue1" & _
             " FROM OrderTransaction a, OrderDetail b, OrderDiscountDetail c, ProductType pt" & _
@@ -236,7 +236,7 @@ Partial Public Class StReports
             objDB.sqlExecute("insert into DummyProductRevenue " & SQL, objCnn)
 
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue1", objCnn)
-            objDB.sqlExecute("create table DummyProductRevenue1 (TransactionID int, ComputerID int, TotalNotInRevenue2 decimal(18,4))", objCnn)
+            objDB.sqlExecute("create temporary table DummyProductRevenue1 (TransactionID int, ComputerID int, TotalNotInRevenue2 decimal(18,4))", objCnn)
             objDB.sqlExecute("ALTER TABLE DummyProductRevenue1 ADD INDEX DummyRevenueIndex1 (TransactionID,ComputerID)", objCnn)
             SQL = "select " & ProductNotIn & ",SUM(c.SalePrice) AS TotalNotInRevenue2" & _
             " FROM OrderTransaction a, OrderDetail b, OrderDiscountDetail c, ProductType pt" & _
@@ -247,7 +247,7 @@ Partial Public Class StReports
             objDB.sqlExecute("insert into DummyProductRevenue1 " & SQL, objCnn)
 
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyUsedPackage", objCnn)
-            objDB.sqlExecute("create table DummyUsedPackage (TransactionID int, ComputerID int, TotalUsedPackage decimal(18,4))", objCnn)
+            objDB.sqlExecute("create temporary table DummyUsedPackage (TransactionID int, ComputerID int, TotalUsedPackage decimal(18,4))", objCnn)
             objDB.sqlExecute("ALTER TABLE DummyUsedPackage ADD INDEX DummyUsedPackageIndex (TransactionID,ComputerID)", objCnn)
 
             ProductLevelList = objDB.List("select * from ProductLevel where ProductLevelID IN (" & ShopIDList & ")", objCnn)
@@ -289,7 +289,7 @@ Partial Public Class StReports
         End If
         If ReportByOfferCoupon = True Then 'Report By Coupon Offer
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyDocType", objCnn)
-            objDB.sqlExecute("create table DummyDocType (DocumentTypeID int, ComputerID int, DocumentTypeHeader varchar(50))", objCnn)
+            objDB.sqlExecute("create temporary table DummyDocType (DocumentTypeID int, ComputerID int, DocumentTypeHeader varchar(50))", objCnn)
             objDB.sqlExecute("insert into DummyDocType select DocumentTypeID,ComputerID,DocumentTypeHeader from DocumentType where DocumentTypeID=11 AND langid=" & LangID.ToString, objCnn)
 
             SQL = "select CAST(CONCAT('T=',a.TransactionID,':C=',a.ComputerID) AS CHAR(200)) AS SaleDate,CAST(CONCAT('T=',a.TransactionID,':C=',a.ComputerID) AS CHAR(200)) AS TransactionKey,a.TransactionID,a.ComputerID,a.TransactionStatusID,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear,a.DocType,dt.DocumentTypeHeader" & _
@@ -349,7 +349,7 @@ Partial Public Class StReports
 
         Else  'Report By Date
             objDB.sqlExecute("DROP TABLE IF EXISTS DummySession", objCnn)
-            objDB.sqlExecute("create table DummySession (SessionID int, ComputerID int, SessionNumber smallint, PRIMARY KEY (SessionID,ComputerID))", objCnn)
+            objDB.sqlExecute("create temporary table DummySession (SessionID int, ComputerID int, SessionNumber smallint, PRIMARY KEY (SessionID,ComputerID))", objCnn)
             Dim ds As DataTable = objDB.List("select DAYOFMONTH(SessionDate) AS SDay, MONTH(SessionDate) AS MDay, YEAR(SessionDate) AS YDay, SessionID, ComputerID from Session where  SessionDate >= " & StartDate & " AND SessionDate < " & EndDate & " order by SessionDate,OpenSessionDateTime", objCnn)
             Dim d1, d2 As String
             Dim Num, x As Integer
