@@ -215,7 +215,7 @@ Partial Public Class StReports
         "AS SalePrice,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount," & _
         "SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount," & _
         "SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & _
-        " from OrderTransaction a, OrderDetail b, OrderDiscountDetail c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID" & _
+        " from OrderTransaction" & Branch & " a, OrderDetail" & Branch & " b, OrderDiscountDetail" & Branch & " c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID" & _
         " AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID AND a.ReceiptID > 0" & _
         " AND b.ProductSetType NOT IN (-1,-3) " & Criteria & SelectCriteria & " GROUP BY a.TransactionID,a.ComputerID"
 
@@ -228,7 +228,7 @@ Partial Public Class StReports
             objDB.sqlExecute("create temporary table DummyProductRevenue (TransactionID int, ComputerID int, TotalNotInRevenue1 decimal(18,4))", objCnn)
             objDB.sqlExecute("ALTER TABLE DummyProductRevenue ADD INDEX DummyRevenueIndex (TransactionID,ComputerID)", objCnn)
             SQL = "select " & ProductNotIn & ",SUM(c.SalePrice) AS TotalNotInRevenue1" & _
-            " FROM OrderTransaction a, OrderDetail b, OrderDiscountDetail c, ProductType pt" & _
+            " FROM OrderTransaction" & Branch & " a, OrderDetail" & Branch & " b, OrderDiscountDetail" & Branch & " c, ProductType pt" & _
             " where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID" & _
             " AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.ProductSetType=pt.ProductTypeID" & _
             " AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND pt.NotInRevenue=1 " & Criteria & _
@@ -239,7 +239,7 @@ Partial Public Class StReports
             objDB.sqlExecute("create temporary table DummyProductRevenue1 (TransactionID int, ComputerID int, TotalNotInRevenue2 decimal(18,4))", objCnn)
             objDB.sqlExecute("ALTER TABLE DummyProductRevenue1 ADD INDEX DummyRevenueIndex1 (TransactionID,ComputerID)", objCnn)
             SQL = "select " & ProductNotIn & ",SUM(c.SalePrice) AS TotalNotInRevenue2" & _
-            " FROM OrderTransaction a, OrderDetail b, OrderDiscountDetail c, ProductType pt" & _
+            " FROM OrderTransaction" & Branch & " a, OrderDetail" & Branch & " b, OrderDiscountDetail" & Branch & " c, ProductType pt" & _
             " where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID" & _
             " AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.ProductSetType=pt.ProductTypeID" & _
             " AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND pt.NotInRevenue=2 " & Criteria & _
@@ -262,13 +262,13 @@ Partial Public Class StReports
 
             If VATValue = "E" Then
                 SQL = "select " & ProductNotIn & ",SUM(c.CommissionPrice) AS TotalUsedPackage" & _
-                " FROM OrderTransaction a, OrderDetail b, PackageHistory c" & _
+                " FROM OrderTransaction" & Branch & " a, OrderDetail" & Branch & " b, PackageHistory c" & _
                 " where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID" & _
                 " AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND c.PackageStatus=1 " & Criteria & _
                 " group by " & VoucherKey
             Else
                 SQL = "select " & ProductNotIn & ",SUM(c.CommissionPrice+c.CommissionPriceVAT) AS TotalUsedPackage" & _
-                " FROM OrderTransaction a, OrderDetail b, PackageHistory c" & _
+                " FROM OrderTransaction" & Branch & " a, OrderDetail" & Branch & " b, PackageHistory c" & _
                 " where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID" & _
                 " AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND c.PackageStatus=1 " & Criteria & _
                 " group by " & VoucherKey
@@ -300,7 +300,7 @@ Partial Public Class StReports
             ",SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount,SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount" & _
             ",SUM(c.PricePromotionDiscount) AS PricePromotionDiscount,a.TableID,t.TableNumber,t.TableName,tz.ZoneID,tz.ZoneName" & _
             ",a.SessionID,ss.OpenSessionDateTime,ss.CloseSessionDateTime" & _
-            StrVoucher & " FROM OrderTransaction a inner join DummySaleSummary c" & _
+            StrVoucher & " FROM OrderTransaction" & Branch & " a inner join DummySaleSummary c" & _
             " ON a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND (a.CloseComputerID=dt.ComputerID OR a.ShopID=dt.ShopID)" & _
             " left outer join OrderTransactionFullTaxInvoice" & Branch & " ft ON a.TransactionID=ft.TransactionID AND a.ComputerID=ft.ComputerID" & _
             " left outer join DummyDocType dt1 ON ft.DocType=dt1.DocumentTypeID AND ft.ComputerID=dt1.ComputerID" & _
@@ -325,7 +325,7 @@ Partial Public Class StReports
                 ",SUM(c.RetailPrice) AS RetailPrice, SUM(c.SalePrice) AS SalePrice,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount" & _
                 ",SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount" & _
                 ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & StrVoucher & _
-                " FROM (OrderTransaction a, DummySaleSummary c) " & DummyTable & _
+                " FROM (OrderTransaction" & Branch & " a, DummySaleSummary c) " & DummyTable & _
                 " where a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID" & _
                 " group by WEEKDAY(a.SaleDate) Order By WEEKDAY(a.SaleDate)"
 
@@ -339,7 +339,7 @@ Partial Public Class StReports
                     ",SUM(c.RetailPrice) AS RetailPrice, SUM(c.SalePrice) AS SalePrice,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount" & _
                     ",SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount" & _
                     ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & StrVoucher & _
-                    " FROM (OrderTransaction a, DummySaleSummary c) " & DummyTable & _
+                    " FROM (OrderTransaction" & Branch & " a, DummySaleSummary c) " & DummyTable & _
                     " where a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID" & _
                     " group by HOUR(a.OpenTime) Order By HOUR(a.OpenTime)"
 
@@ -374,7 +374,7 @@ Partial Public Class StReports
                 ",SUM(c.RetailPrice) AS RetailPrice, SUM(c.SalePrice) AS SalePrice,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount" & _
                 ",SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount" & _
                 ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & StrVoucher & _
-                " FROM OrderTransaction a inner join DummySaleSummary c ON a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID " & DummyTable & _
+                " FROM OrderTransaction" & Branch & " a inner join DummySaleSummary c ON a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID " & DummyTable & _
                 " left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID" & _
                 " left outer join TableNo tb ON a.TableID=tb.TableID" & _
                 " left outer join TableZone tz ON tb.ZoneID=tz.ZoneID" & _
@@ -394,7 +394,7 @@ Partial Public Class StReports
                 ",SUM(c.RetailPrice) AS RetailPrice, SUM(c.SalePrice) AS SalePrice,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount" & _
                 ",SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount" & _
                 ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & StrVoucher & _
-                " FROM OrderTransaction a inner join DummySaleSummary c" & _
+                " FROM OrderTransaction" & Branch & " a inner join DummySaleSummary c" & _
                 " ON a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID " & DummyTable & _
                 " left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID left outer join TableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID left outer join DummySession ds ON ss.SessionID=ds.SessionID AND ss.ComputerID=ds.ComputerID" & _
                 " where 0=0" & _

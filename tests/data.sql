@@ -100,3 +100,16 @@ INSERT INTO PayByVoucher VALUES (2, 1, 7, 1, 3);
 INSERT INTO PayByCreditMoney VALUES
   (1, '2026-12-02', 1, 500, 32.71, 2),
   (1, '2026-12-02', 2, 300, 19.63, 9);
+
+-- Shop 1's copy tables, read when ImportDataToCopyTable is 1, hold one receipt as the shop
+-- numbered it: receipt 4, under the TransactionID 1 that receipt 1 has here.
+CREATE TABLE OrderTransaction0001 AS SELECT * FROM OrderTransaction WHERE TransactionID=4 AND ComputerID=1;
+CREATE TABLE OrderDetail0001 AS SELECT * FROM OrderDetail WHERE TransactionID=4 AND ComputerID=1;
+CREATE TABLE OrderDiscountDetail0001 AS SELECT * FROM OrderDiscountDetail WHERE TransactionID=4 AND ComputerID=1;
+CREATE TABLE PayDetail0001 AS SELECT * FROM PayDetail WHERE TransactionID=4 AND ComputerID=1;
+UPDATE OrderTransaction0001 SET TransactionID=1;
+UPDATE OrderDetail0001 SET TransactionID=1;
+UPDATE OrderDiscountDetail0001 SET TransactionID=1;
+UPDATE PayDetail0001 SET TransactionID=1;
+CREATE TABLE OrderTransactionFullTaxInvoice0001 LIKE OrderTransactionFullTaxInvoice;
+CREATE TABLE PayByCreditMoney0001 LIKE PayByCreditMoney;
