@@ -62,7 +62,7 @@ Partial Public Class StReports
         'Related Document Type Header 2
         dtDocType2 = objDoc.GetDocType(1, 0, 35, 1, objCnn)
         DocumentTypeHeader2 = ""
-        If dtDocType2.Rows.Count > 0 Then
+        If dtDocType2.Rows.Count > 0 AndAlso Not IsDBNull(dtDocType2.Rows(0).Item("DocumentTypeHeader")) Then
             DocumentTypeHeader2 = dtDocType2.Rows(0).Item("DocumentTypeHeader")
         End If
         ' A ShopID of zero or less falls back to 1.

@@ -220,7 +220,7 @@ Partial Public Class StReports
             End If
             '****get change (minus) by coupon
             dtHeaderCouponChange = cCateg.GetDocType(1, 0, 35, 1, objCnn)
-            If dtHeaderCouponChange.Rows.Count > 0 Then
+            If dtHeaderCouponChange.Rows.Count > 0 AndAlso Not IsDBNull(dtHeaderCouponChange.Rows(0).Item("DocumentTypeHeader")) Then
                 DocTypeHeader2 = dtHeaderCouponChange.Rows(0).Item("DocumentTypeHeader")
             End If
         End If

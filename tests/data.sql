@@ -1,5 +1,6 @@
 -- The tests' shop data, loaded after src/schema.sql. Shop 1 (computer 1) shows layout V,
 -- shop 2 (computer 2) layout E; level 0 is the head office that ShopID 0 reads. VAT is 7%.
+-- Shop 1's coupon change document type (35) has no header.
 -- Receipts (all DocType 8):
 --   T1 C1  2026-12-01 12:15 Hall     RC2612/000001  member 20 and voucher 5 discounts, a voided
 --                                                   line (quantity 0, no discount row), a free
@@ -20,7 +21,7 @@ INSERT INTO CompanyProfile VALUES (1, 7), (2, 7);
 INSERT INTO ProductLevel (ProductLevelID, IsShop, Deleted, ShopType, DisplayReceiptVATableType) VALUES
   (0, 0, 0, 0, 1), (1, 1, 0, 0, 1), (2, 1, 0, 1, 2), (3, 1, 1, 0, 1);
 INSERT INTO DocumentType VALUES
-  (8, 1, 1, 1, 'RC'), (11, 1, 1, 1, 'TX'), (35, 1, 1, 1, 'CC'),
+  (8, 1, 1, 1, 'RC'), (11, 1, 1, 1, 'TX'), (35, 1, 1, 1, NULL),
   (8, 2, 2, 1, 'RE'), (11, 2, 2, 1, 'TE'), (35, 2, 2, 1, 'CE');
 INSERT INTO Staffs VALUES (1, 'Bob', 'Smith'), (2, 'Carl', 'Diaz');
 INSERT INTO Members VALUES (1, 'Ann', 'Lee');
