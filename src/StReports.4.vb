@@ -132,7 +132,7 @@ Partial Public Class StReports
                 If Not IsDBNull(dtTable.Rows(iRow).Item("TotalRetailPrice")) And (Not IsDBNull(dtTable.Rows(iRow).Item("ProductExcludeVAT"))) Then
                     TotalPriceExcludeVAT = TotalPriceExcludeVAT + (dtTable.Rows(iRow).Item("TotalRetailPrice") + dtTable.Rows(iRow).Item("ProductExcludeVAT"))
                 End If
-                TotalValue = TotalValue + dtTable.Rows(iRow).Item("Amount")
+                If Not IsDBNull(dtTable.Rows(iRow).Item("Amount")) Then TotalValue = TotalValue + dtTable.Rows(iRow).Item("Amount")
             End If
         Next
         For iRow = 0 To dtTable.Rows.Count - 1
@@ -278,7 +278,8 @@ Partial Public Class StReports
                 End If
             Else
                 ' When the retail price or the excluded VAT is null, the row shows 0.00 and
-                ' adds nothing to the price totals.
+                ' adds nothing to the price totals; its price counts as 0 in its net sale too.
+                ProductExcludVAT = 0
                 x = x.Append("<td align=""right"" class=""" + c_td + """>0.00</td>")
                 If TotalPricePerDeptAfterVAT > 0 Then
                     x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(TotalPricePerDeptAfterVAT, "##,##0.0") + "</td>")
@@ -300,9 +301,9 @@ Partial Public Class StReports
                 TotalDiscountPricePerDept = 0
             End If
             ' The discount columns of a status-2 row are summed into one value, and each
-            ' column is also added to its itemsPrice slot.
+            ' column is also added to its itemsPrice slot. Any other row's sum is 0.
+            GetSalePriceBeforeVAT = 0
             If dtTable.Rows(iRow).Item("TransactionStatusID") = 2 Then
-                GetSalePriceBeforeVAT = 0
                 If Not IsDBNull(dtTable.Rows(iRow).Item("MemberDiscount")) Then
                     GetSalePriceBeforeVAT = GetSalePriceBeforeVAT + dtTable.Rows(iRow).Item("MemberDiscount")
                     itemsPrice(2) = itemsPrice(2) + dtTable.Rows(iRow).Item("MemberDiscount")
