@@ -26,6 +26,7 @@ Partial Public Class StReports
         Dim GrandTotalPriceTmp, TempTotalDetailVAT, GrandTotalDiscountTmp, GrandTotalBeforeVATTmp, SumNaRefundVatableSale, GrandTotalTmp, TempServiceCharge As Double
         Dim GrandVatableIncl, GrandTotalDetailVAT, GrandTotalDiscount, TotalVatableSaleTmp, GrandTotalRefund, GrandTotalPrice, GrandTotalServiceCharge, SumServiceChargeVAT, GrandVatable As Double
         Dim SumVoidAmount, SumCouponDiscountVAT As Double
+        Dim RefundServiceChargeVAT As Double = 0
 
         Dim dtTable1, dtTable2, dtFullTax As DataTable
         Dim dtDocType, dtDocType2 As DataTable
@@ -160,6 +161,7 @@ Partial Public Class StReports
                                     TotalVatableInclAmount += dtTable.Rows(k - 1).Item("ServiceCharge") + dtTable.Rows(k - 1).Item("ServiceChargeVAT")
                                     TotalVatableSaleTmp += dtTable.Rows(k - 1).Item("ServiceCharge")
                                     GrandTotalRefund += dtTable.Rows(k - 1).Item("ServiceChargeVAT")
+                                    RefundServiceChargeVAT += dtTable.Rows(k - 1).Item("ServiceChargeVAT")
                                     GrandTotalPrice += (dtTable.Rows(k - 1).Item("ServiceCharge") + dtTable.Rows(k - 1).Item("ServiceChargeVAT"))
                                     GrandTotalServiceCharge += (dtTable.Rows(k - 1).Item("ServiceCharge") + dtTable.Rows(k - 1).Item("ServiceChargeVAT"))
                                     SumServiceChargeVAT += dtTable.Rows(k - 1).Item("ServiceChargeVAT")
@@ -731,6 +733,7 @@ Partial Public Class StReports
                         TotalVatableInclAmount += dtTable.Rows(k - 1).Item("ServiceCharge") + dtTable.Rows(k - 1).Item("ServiceChargeVAT")
                         TotalVatableSaleTmp += dtTable.Rows(k - 1).Item("ServiceCharge")
                         GrandTotalRefund += dtTable.Rows(k - 1).Item("ServiceChargeVAT")
+                        RefundServiceChargeVAT += dtTable.Rows(k - 1).Item("ServiceChargeVAT")
                         GrandTotalPrice += (dtTable.Rows(k - 1).Item("ServiceCharge") + dtTable.Rows(k - 1).Item("ServiceChargeVAT"))
                         GrandTotalServiceCharge += (dtTable.Rows(k - 1).Item("ServiceCharge") + dtTable.Rows(k - 1).Item("ServiceChargeVAT"))
                         SumServiceChargeVAT += dtTable.Rows(k - 1).Item("ServiceChargeVAT")
@@ -861,9 +864,9 @@ Partial Public Class StReports
                 OrderHTML = OrderHTML.Append("<td align=""right"" class=""smallText"">" + Format(GrandVatableIncl, "##,##0.00") + "</td>")
             Else
                 ' In "E" mode the price total removes item VAT and adds back the
-                ' service-charge VAT that GrandTotalRefund also holds. Service charge has its
-                ' own column.
-                OrderHTML = OrderHTML.Append("<td align=""right"" class=""smallText"">" + Format(GrandVatableIncl - GrandTotalRefund + SumServiceChargeVAT, "##,##0.00") + "</td>")
+                ' service-charge VAT that GrandTotalRefund also holds, which is only that of
+                ' receipts whose TransactionVAT is not 0. Service charge has its own column.
+                OrderHTML = OrderHTML.Append("<td align=""right"" class=""smallText"">" + Format(GrandVatableIncl - GrandTotalRefund + RefundServiceChargeVAT, "##,##0.00") + "</td>")
             End If
 
             ' Total discount is the sum of the RetailPrice - Price gaps and the discount

@@ -935,12 +935,13 @@ Partial Public Class StReports
         If val = "V" Then
             Str2.Append("<td align=""right"" class=""smallText"">" & Format(ShopTotalTransactionTotal, "##,##0.00") & "</td>")
             Str2.Append("<td align=""right"" class=""smallText"">" & Format(ShopTotalTransactionVATable, "##,##0.00") & "</td>")
+            Str2.Append("<td align=""right"" class=""smallText"">" & Format(FooterSummaryVAT, "##,##0.00") & "</td>")
         Else
             Str2.Append("<td align=""right"" class=""smallText"">" & Format(ShopTotalTransactionTotal - FooterSummaryVAT, "##,##0.00") & "</td>")
             Str2.Append("<td align=""right"" class=""smallText"">" & Format(ShopTotalTransactionVATable - FooterSummaryVAT, "##,##0.00") & "</td>")
+            Str2.Append("<td align=""right"" class=""smallText"">" & Format(FooterSummaryVAT, "##,##0.00") & "</td>")
             Str2.Append("<td align=""right"" class=""smallText"">" & Format(ShopTotalTransactionTotal, "##,##0.00") & "</td>")
         End If
-        Str2.Append("<td align=""right"" class=""smallText"">" & Format(FooterSummaryVAT, "##,##0.00") & "</td>")
 
         ' GrandCash ends up as the total of the pay types whose IsSale is not 1, which is the
         ' prepaid amount, and it feeds the prepaid footer cells.

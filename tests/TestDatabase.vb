@@ -56,6 +56,12 @@ Public Module TestDatabase
         End Using
     End Function
 
+    Public Sub Execute(ByVal SQL As String)
+        Using cnn = Open()
+            Call New MySql.Data.MySqlClient.MySqlCommand(SQL, cnn).ExecuteNonQuery()
+        End Using
+    End Sub
+
     Public Function AsText(ByVal Html As String) As String
         Dim rows As String = Text.RegularExpressions.Regex.Replace(Html.Replace("<tr", vbLf & "<tr").Replace("</td>", " | "), "<[^>]*>", "")
         Return Net.WebUtility.HtmlDecode(rows)
