@@ -718,7 +718,6 @@ Partial Public Class StReports
                     OrderHTML = OrderHTML.Append("<td align=""right"" class=""" + CBSmallTextClass + """>" + Format(dtTable.Rows(k - 1).Item("ServiceCharge"), "##,##0.00") + "</td>")
                 End If
                 OrderHTML = OrderHTML.Append("<td align=""center"" class=""" + CBSmallTextClass + """>" + VATString + "</td></tr>")
-                OrderHTML = OrderHTML.Append("<td></td></tr>")
 
                 ' As in the loop, status 2 is read from the last row.
                 If dtTable.Rows(k - 1).Item("TransactionStatusID") = 2 Then

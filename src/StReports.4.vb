@@ -135,6 +135,7 @@ Partial Public Class StReports
                 If Not IsDBNull(dtTable.Rows(iRow).Item("Amount")) Then TotalValue = TotalValue + dtTable.Rows(iRow).Item("Amount")
             End If
         Next
+        PreviousProdGroup = -1
         For iRow = 0 To dtTable.Rows.Count - 1
             If Not IsDBNull(dtTable.Rows(iRow).Item("ProductGroupID")) Then
                 iProdGroupID = dtTable.Rows(iRow).Item("ProductGroupID")
@@ -148,7 +149,7 @@ Partial Public Class StReports
             End If
             ' This is a break when the group or the department changes. Null IDs count as 0,
             ' the same as at the end of each row, so rows with null and zero IDs fall into the
-            ' same block.
+            ' same block. PreviousProdGroup starts at -1, so the first row always opens a block.
             If Not (PreviousProdGroup = iProdGroupID And PreviousDeptID = iDeptID) Then
                 If iRow <> 0 Then
                     x = x.Append("<tr bgColor=""" + SaleSummaryRowColor + """>")
@@ -255,8 +256,8 @@ Partial Public Class StReports
                     End If
                 End If
                 ' This gives the unit price as the line price divided by the row's Amount, for
-                ' example 300 / 3 = 100.00.
-                TotalValuePerDept = ProductExcludVAT / TotalPricePerDeptAfterVAT
+                ' example 300 / 3 = 100.00. An Amount of zero or null gives 0.00.
+                TotalValuePerDept = If(TotalPricePerDeptAfterVAT <> 0, ProductExcludVAT / TotalPricePerDeptAfterVAT, 0)
                 x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(TotalValuePerDept, "##,##0.00") + "</td>")
                 ' An Amount of zero or less is shown as "-".
                 If TotalPricePerDeptAfterVAT > 0 Then

@@ -50,7 +50,11 @@ Partial Public Class StReports
                 numPayCol = "3"
             End If
         Else
-            numPayCol = "4"
+            If DisplayDiscount = True Then
+                numPayCol = "7"
+            Else
+                numPayCol = "4"
+            End If
         End If
         strHTML = strHTML & "<br><table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">"
         strHTML = strHTML & "<tr bgColor=""" & AdminBGColor & """>"
@@ -154,6 +158,7 @@ Partial Public Class StReports
             End If
         End If
         AlignColor = "smallText"
+        FinalSaleAmount = grandTotalAfterVAT
         Dim CurrentActual As Double = 0.0
         Dim VATDis As Double = 0.0
         If PayByCreditMoney.Rows.Count > 0 Then
@@ -202,7 +207,6 @@ Partial Public Class StReports
         End If
         strHTML = strHTML & "</table>"
 
-        FinalSaleAmount = grandTotalAfterVAT
         PayRowIsSale = grandTotalAfterVAT
         If ShowStatistics = True Then
             strHTML = strHTML & "<br><table><tr>"
