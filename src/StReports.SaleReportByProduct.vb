@@ -16,13 +16,13 @@ Partial Public Class StReports
         Dim x As New StringBuilder
         Dim n, iRow As Integer
         Dim SaleSummaryRowColor As String
-        Dim itemsPrice() As Double
+        Dim arrGrandTotalDiscDetail() As Double
         Dim iProdGroupID, iDeptID, PreviousProdGroup, PreviousDeptID As Integer
-        Dim GetSalePriceBeforeVAT, GetProductVAT As Double
-        Dim ProductExcludVAT As Double
-        Dim TotalPricePerDeptAfterVAT, TotalValuePerDept, TotalDiscountPricePerDept As Double
-        Dim CouponClass As String
-        Dim SummaryResult As Double
+        Dim RowDiscount As Double
+        Dim LinePrice As Double
+        Dim RowQty, UnitPrice, LineDiscount As Double
+        Dim VATTypeMark As String
+        Dim FinalSaleAmount As Double
 
         Dim SumTotalDiscountPricePerDept, SumTotalDiscountPercentPerDept, SumTotalValuePerDept As Double
         Dim SumTotalPricePerDeptAfterVAT, SumTotalPricePerDeptNoDiscount, SumTotalQtyPerDept As Double
@@ -31,10 +31,10 @@ Partial Public Class StReports
         Dim SumTotalPricePerGroupNoDiscount, SumTotalQtyPerGroup As Double
         Dim GrandTotalQty, GrandTotalPricePerGroupAfterVAT, GrandTotalPricePerGroupExcludeVAT, GrandTotalPricePerGroupIncludeVAT As Double
         Dim GrandTotalExcludeVAT, GrandTotalIncludeVAT, GrandTotalServiceCharge As Double
-        Dim TotalPriceBeforeVATAllGroup, TotalPriceExcludeVATAllGroup, TotalDiscountPricePerDeptAllGroup As Double
+        Dim TotalPriceBeforeVATAllGroup, TotalLineDiscountAllGroup, TotalDiscountPricePerDeptAllGroup As Double
         Dim TotalValueAllGroup, TotalVATAllGroup, GrandTotalPricePerGroupBeforeVAT As Double
         Dim TotalPriceIncludeVATAllGroup, TotalServiceCHarge, TotalQtyAllGroup As Double
-        Dim GrandTotalVATAndDiscount As Double
+        Dim GrandTotalVoid As Double
         Dim ServiceCHargeVAT As Double
 
         ' Department sums are zeroed at every department header.
@@ -68,7 +68,7 @@ Partial Public Class StReports
 
         ' The all-group totals are never reset, so they run across every row of dtTable.
         TotalPriceBeforeVATAllGroup = 0
-        TotalPriceExcludeVATAllGroup = 0
+        TotalLineDiscountAllGroup = 0
         TotalDiscountPricePerDeptAllGroup = 0
         TotalValueAllGroup = 0
         TotalVATAllGroup = 0
@@ -79,29 +79,22 @@ Partial Public Class StReports
 
         ' Slots 0 to 6 are filled by discount type below: 1 price promotion, 2 member, 3
         ' staff, 4 coupon, 5 voucher, and 6 the other kinds.
-        itemsPrice = New Double(7) {}
-        GrandTotalVATAndDiscount = 0
-        ProductExcludVAT = 0
+        arrGrandTotalDiscDetail = New Double(7) {}
+        GrandTotalVoid = 0
+        LinePrice = 0
 
         SaleSummaryRowColor = "white"
-
-        Dim objPref As New BackOfficeClass.Configuration.CPreferences
-        Dim dt As DataTable = objPref.PropertyInfo(1, objCnn)
 
         Dim c_td As String = "smallText"
 
         ' n numbers the rows within a department and restarts at 1 under each header.
         n = 1
 
-        Dim TotalPriceBeforeVAT As Double = 0
-        Dim TotalPriceExcludeVAT As Double = 0
-        Dim TotalValue As Integer = 0
-
         ' The shop filter is built before ShopID 0 is changed to 1. A ShopID of 0 therefore
         ' adds no filter, while the VAT display setting is still read for level 1.
-        Dim w_Value As String = ""
+        Dim ShopCriteria As String = ""
         If ShopID > 0 Then
-            w_Value = " AND a.ShopID = " + ShopID.ToString
+            ShopCriteria = " AND a.ShopID = " + ShopID.ToString
         End If
         ServiceCHargeVAT = 0
         If ShopID = 0 Then
@@ -124,17 +117,6 @@ Partial Public Class StReports
                 End If
             End If
         End If
-        For iRow = 0 To dtTable.Rows.Count - 1
-            If dtTable.Rows(iRow).Item("TransactionStatusID") = 2 Then
-                If Not IsDBNull(dtTable.Rows(iRow).Item("SalePriceBeforeVAT")) And (Not IsDBNull(dtTable.Rows(iRow).Item("ProductVAT"))) Then
-                    TotalPriceBeforeVAT = TotalPriceBeforeVAT + (dtTable.Rows(iRow).Item("SalePriceBeforeVAT") + dtTable.Rows(iRow).Item("ProductVAT"))
-                End If
-                If Not IsDBNull(dtTable.Rows(iRow).Item("TotalRetailPrice")) And (Not IsDBNull(dtTable.Rows(iRow).Item("ProductExcludeVAT"))) Then
-                    TotalPriceExcludeVAT = TotalPriceExcludeVAT + (dtTable.Rows(iRow).Item("TotalRetailPrice") + dtTable.Rows(iRow).Item("ProductExcludeVAT"))
-                End If
-                If Not IsDBNull(dtTable.Rows(iRow).Item("Amount")) Then TotalValue = TotalValue + dtTable.Rows(iRow).Item("Amount")
-            End If
-        Next
         PreviousProdGroup = -1
         For iRow = 0 To dtTable.Rows.Count - 1
             If Not IsDBNull(dtTable.Rows(iRow).Item("ProductGroupID")) Then
@@ -232,40 +214,40 @@ Partial Public Class StReports
             ' The row's Amount is held here and counted into the quantity totals only for
             ' status-2 rows.
             If Not IsDBNull(dtTable.Rows(iRow).Item("Amount")) Then
-                TotalPricePerDeptAfterVAT = dtTable.Rows(iRow).Item("Amount")
+                RowQty = dtTable.Rows(iRow).Item("Amount")
                 If dtTable.Rows(iRow).Item("TransactionStatusID") = 2 Then
-                    SumTotalQtyPerDept = SumTotalQtyPerDept + TotalPricePerDeptAfterVAT
-                    TotalQtyAllGroup = TotalQtyAllGroup + TotalPricePerDeptAfterVAT
+                    SumTotalQtyPerDept = SumTotalQtyPerDept + RowQty
+                    TotalQtyAllGroup = TotalQtyAllGroup + RowQty
                 End If
             Else
-                TotalPricePerDeptAfterVAT = 0
+                RowQty = 0
             End If
             If Not IsDBNull(dtTable.Rows(iRow).Item("TotalRetailPrice")) And (Not IsDBNull(dtTable.Rows(iRow).Item("ProductExcludeVAT"))) Then
                 ' Rows with a negative ProductSettype show a price of 0. They add nothing to
                 ' the price, discount or net totals, but their Amount still counts in the
                 ' quantity totals.
                 If dtTable.Rows(iRow).Item("ProductSettype") < 0 Then
-                    ProductExcludVAT = 0
+                    LinePrice = 0
                 Else
                     ' In "V" mode the excluded VAT is added onto the retail price. For
                     ' example, retail 100 with excluded VAT 7 shows 107 in "V" and 100 in "E".
                     If DisplayReceiptVATableType = "V" Then
-                        ProductExcludVAT = dtTable.Rows(iRow).Item("TotalRetailPrice") + dtTable.Rows(iRow).Item("ProductExcludeVAT")
+                        LinePrice = dtTable.Rows(iRow).Item("TotalRetailPrice") + dtTable.Rows(iRow).Item("ProductExcludeVAT")
                     Else
-                        ProductExcludVAT = dtTable.Rows(iRow).Item("TotalRetailPrice")
+                        LinePrice = dtTable.Rows(iRow).Item("TotalRetailPrice")
                     End If
                 End If
                 ' This gives the unit price as the line price divided by the row's Amount, for
                 ' example 300 / 3 = 100.00. An Amount of zero or null gives 0.00.
-                TotalValuePerDept = If(TotalPricePerDeptAfterVAT <> 0, ProductExcludVAT / TotalPricePerDeptAfterVAT, 0)
-                x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(TotalValuePerDept, "##,##0.00") + "</td>")
+                UnitPrice = If(RowQty <> 0, LinePrice / RowQty, 0)
+                x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(UnitPrice, "##,##0.00") + "</td>")
                 ' An Amount of zero or less is shown as "-".
-                If TotalPricePerDeptAfterVAT > 0 Then
-                    x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(TotalPricePerDeptAfterVAT, "##,##0.0") + "</td>")
+                If RowQty > 0 Then
+                    x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(RowQty, "##,##0.0") + "</td>")
                 Else
                     x = x.Append("<td align=""right"" class=""" + c_td + """>-</td>")
                 End If
-                x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(ProductExcludVAT, "##,##0.00") + "</td>")
+                x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(LinePrice, "##,##0.00") + "</td>")
                 ' Only status-2 rows with a non-negative ProductSettype count toward the price
                 ' totals.
                 If dtTable.Rows(iRow).Item("TransactionStatusID") = 2 And dtTable.Rows(iRow).Item("ProductSettype") >= 0 Then
@@ -280,78 +262,73 @@ Partial Public Class StReports
             Else
                 ' When the retail price or the excluded VAT is null, the row shows 0.00 and
                 ' adds nothing to the price totals; its price counts as 0 in its net sale too.
-                ProductExcludVAT = 0
+                LinePrice = 0
                 x = x.Append("<td align=""right"" class=""" + c_td + """>0.00</td>")
-                If TotalPricePerDeptAfterVAT > 0 Then
-                    x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(TotalPricePerDeptAfterVAT, "##,##0.0") + "</td>")
+                If RowQty > 0 Then
+                    x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(RowQty, "##,##0.0") + "</td>")
                 Else
                     x = x.Append("<td align=""right"" class=""" + c_td + """>-</td>")
                 End If
                 x = x.Append("<td align=""right"" class=""" + c_td + """>0.00</td>")
-                TotalValuePerDept = 0
+                UnitPrice = 0
             End If
             ' Rows with a negative ProductSettype get no line discount.
             If (Not IsDBNull(dtTable.Rows(iRow).Item("TotalRetailPrice"))) And (Not IsDBNull(dtTable.Rows(iRow).Item("TotalPrice"))) And dtTable.Rows(iRow).Item("ProductSettype") >= 0 Then
                 ' The line discount is retail minus charged price, for example 120 - 100 = 20.
-                TotalDiscountPricePerDept = dtTable.Rows(iRow).Item("TotalRetailPrice") - dtTable.Rows(iRow).Item("TotalPrice")
+                LineDiscount = dtTable.Rows(iRow).Item("TotalRetailPrice") - dtTable.Rows(iRow).Item("TotalPrice")
                 If dtTable.Rows(iRow).Item("TransactionStatusID") = 2 Then
                     SumTotalDiscountPricePerDept = SumTotalDiscountPricePerDept + (dtTable.Rows(iRow).Item("TotalRetailPrice") - dtTable.Rows(iRow).Item("TotalPrice"))
-                    TotalPriceExcludeVATAllGroup = TotalPriceExcludeVATAllGroup + (dtTable.Rows(iRow).Item("TotalRetailPrice") - dtTable.Rows(iRow).Item("TotalPrice"))
+                    TotalLineDiscountAllGroup = TotalLineDiscountAllGroup + (dtTable.Rows(iRow).Item("TotalRetailPrice") - dtTable.Rows(iRow).Item("TotalPrice"))
                 End If
             Else
-                TotalDiscountPricePerDept = 0
+                LineDiscount = 0
             End If
             ' The discount columns of a status-2 row are summed into one value, and each
-            ' column is also added to its itemsPrice slot. Any other row's sum is 0.
-            GetSalePriceBeforeVAT = 0
+            ' column is also added to its arrGrandTotalDiscDetail slot. Any other row's sum is 0.
+            RowDiscount = 0
             If dtTable.Rows(iRow).Item("TransactionStatusID") = 2 Then
                 If Not IsDBNull(dtTable.Rows(iRow).Item("MemberDiscount")) Then
-                    GetSalePriceBeforeVAT = GetSalePriceBeforeVAT + dtTable.Rows(iRow).Item("MemberDiscount")
-                    itemsPrice(2) = itemsPrice(2) + dtTable.Rows(iRow).Item("MemberDiscount")
+                    RowDiscount = RowDiscount + dtTable.Rows(iRow).Item("MemberDiscount")
+                    arrGrandTotalDiscDetail(2) = arrGrandTotalDiscDetail(2) + dtTable.Rows(iRow).Item("MemberDiscount")
                 End If
                 If Not IsDBNull(dtTable.Rows(iRow).Item("StaffDiscount")) Then
-                    GetSalePriceBeforeVAT = GetSalePriceBeforeVAT + dtTable.Rows(iRow).Item("StaffDiscount")
-                    itemsPrice(3) = itemsPrice(3) + dtTable.Rows(iRow).Item("StaffDiscount")
+                    RowDiscount = RowDiscount + dtTable.Rows(iRow).Item("StaffDiscount")
+                    arrGrandTotalDiscDetail(3) = arrGrandTotalDiscDetail(3) + dtTable.Rows(iRow).Item("StaffDiscount")
                 End If
                 If Not IsDBNull(dtTable.Rows(iRow).Item("CouponDiscount")) Then
-                    GetSalePriceBeforeVAT = GetSalePriceBeforeVAT + dtTable.Rows(iRow).Item("CouponDiscount")
-                    itemsPrice(4) = itemsPrice(4) + dtTable.Rows(iRow).Item("CouponDiscount")
+                    RowDiscount = RowDiscount + dtTable.Rows(iRow).Item("CouponDiscount")
+                    arrGrandTotalDiscDetail(4) = arrGrandTotalDiscDetail(4) + dtTable.Rows(iRow).Item("CouponDiscount")
                 End If
                 ' Percent, each-product-other and compensate discounts all share slot 6.
                 If Not IsDBNull(dtTable.Rows(iRow).Item("OtherPercentDiscount")) Then
-                    GetSalePriceBeforeVAT = GetSalePriceBeforeVAT + dtTable.Rows(iRow).Item("OtherPercentDiscount")
-                    itemsPrice(6) = itemsPrice(6) + dtTable.Rows(iRow).Item("OtherPercentDiscount")
+                    RowDiscount = RowDiscount + dtTable.Rows(iRow).Item("OtherPercentDiscount")
+                    arrGrandTotalDiscDetail(6) = arrGrandTotalDiscDetail(6) + dtTable.Rows(iRow).Item("OtherPercentDiscount")
                 End If
                 If Not IsDBNull(dtTable.Rows(iRow).Item("EachProductOtherDiscount")) Then
-                    GetSalePriceBeforeVAT = GetSalePriceBeforeVAT + dtTable.Rows(iRow).Item("EachProductOtherDiscount")
-                    itemsPrice(6) = itemsPrice(6) + dtTable.Rows(iRow).Item("EachProductOtherDiscount")
+                    RowDiscount = RowDiscount + dtTable.Rows(iRow).Item("EachProductOtherDiscount")
+                    arrGrandTotalDiscDetail(6) = arrGrandTotalDiscDetail(6) + dtTable.Rows(iRow).Item("EachProductOtherDiscount")
                 End If
                 If Not IsDBNull(dtTable.Rows(iRow).Item("VoucherDiscount")) Then
-                    GetSalePriceBeforeVAT = GetSalePriceBeforeVAT + dtTable.Rows(iRow).Item("VoucherDiscount")
-                    itemsPrice(5) = itemsPrice(5) + dtTable.Rows(iRow).Item("VoucherDiscount")
+                    RowDiscount = RowDiscount + dtTable.Rows(iRow).Item("VoucherDiscount")
+                    arrGrandTotalDiscDetail(5) = arrGrandTotalDiscDetail(5) + dtTable.Rows(iRow).Item("VoucherDiscount")
                 End If
                 If Not IsDBNull(dtTable.Rows(iRow).Item("CompensateOtherDiscount")) Then
-                    GetSalePriceBeforeVAT = GetSalePriceBeforeVAT + dtTable.Rows(iRow).Item("CompensateOtherDiscount")
-                    itemsPrice(6) = itemsPrice(6) + dtTable.Rows(iRow).Item("CompensateOtherDiscount")
+                    RowDiscount = RowDiscount + dtTable.Rows(iRow).Item("CompensateOtherDiscount")
+                    arrGrandTotalDiscDetail(6) = arrGrandTotalDiscDetail(6) + dtTable.Rows(iRow).Item("CompensateOtherDiscount")
                 End If
                 If Not IsDBNull(dtTable.Rows(iRow).Item("PricePromotionDiscount")) Then
-                    GetSalePriceBeforeVAT = GetSalePriceBeforeVAT + dtTable.Rows(iRow).Item("PricePromotionDiscount")
-                    itemsPrice(1) = itemsPrice(1) + dtTable.Rows(iRow).Item("PricePromotionDiscount")
+                    RowDiscount = RowDiscount + dtTable.Rows(iRow).Item("PricePromotionDiscount")
+                    arrGrandTotalDiscDetail(1) = arrGrandTotalDiscDetail(1) + dtTable.Rows(iRow).Item("PricePromotionDiscount")
                 End If
                 ' The department and grand Discount columns show the line discount plus this
                 ' discount-column sum.
-                SumTotalDiscountPercentPerDept = SumTotalDiscountPercentPerDept + GetSalePriceBeforeVAT
-                TotalDiscountPricePerDeptAllGroup = TotalDiscountPricePerDeptAllGroup + GetSalePriceBeforeVAT
+                SumTotalDiscountPercentPerDept = SumTotalDiscountPercentPerDept + RowDiscount
+                TotalDiscountPricePerDeptAllGroup = TotalDiscountPricePerDeptAllGroup + RowDiscount
             End If
 
-            x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(GetSalePriceBeforeVAT + TotalDiscountPricePerDept, "##,##0.00") + "</td>")
+            x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(RowDiscount + LineDiscount, "##,##0.00") + "</td>")
 
             If Not IsDBNull(dtTable.Rows(iRow).Item("SalePriceBeforeVAT")) Then
-                If Not IsDBNull(dtTable.Rows(iRow).Item("ProductVAT")) Then
-                    GetProductVAT = dtTable.Rows(iRow).Item("ProductVAT") - Math.Round(dtTable.Rows(iRow).Item("ProductVAT"), 2)
-                Else
-                    GetProductVAT = 0
-                End If
                 If dtTable.Rows(iRow).Item("TransactionStatusID") = 2 Then
                     SumTotalValuePerDept = SumTotalValuePerDept + dtTable.Rows(iRow).Item("SalePriceBeforeVAT")
                     TotalValueAllGroup = TotalValueAllGroup + dtTable.Rows(iRow).Item("SalePriceBeforeVAT")
@@ -369,28 +346,28 @@ Partial Public Class StReports
 
             ' Net sale is the shown price minus the discount columns minus the line discount,
             ' for example 107 - 5 - 20 = 82.
-            x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(ProductExcludVAT - GetSalePriceBeforeVAT - TotalDiscountPricePerDept, "##,##0.00") + "</td>")
+            x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(LinePrice - RowDiscount - LineDiscount, "##,##0.00") + "</td>")
 
             ' Net from status-2 rows goes into the department and grand net totals. Net from
-            ' any other status goes into GrandTotalVATAndDiscount instead.
+            ' any other status goes into GrandTotalVoid instead.
             If dtTable.Rows(iRow).Item("ProductSettype") >= 0 Then
                 If dtTable.Rows(iRow).Item("TransactionStatusID") = 2 Then
-                    SumTotalPricePerDeptAfterVAT += ProductExcludVAT - GetSalePriceBeforeVAT - TotalDiscountPricePerDept
-                    GrandTotalPricePerGroupBeforeVAT += ProductExcludVAT - GetSalePriceBeforeVAT - TotalDiscountPricePerDept
+                    SumTotalPricePerDeptAfterVAT += LinePrice - RowDiscount - LineDiscount
+                    GrandTotalPricePerGroupBeforeVAT += LinePrice - RowDiscount - LineDiscount
                 Else
-                    GrandTotalVATAndDiscount += ProductExcludVAT - GetSalePriceBeforeVAT - TotalDiscountPricePerDept
+                    GrandTotalVoid += LinePrice - RowDiscount - LineDiscount
                 End If
             End If
 
             ' VATType 0 maps to "N" and 1 to "V". Any other value maps to "E".
             If dtTable.Rows(iRow).Item("VATType") = 0 Then
-                CouponClass = "N"
+                VATTypeMark = "N"
             ElseIf dtTable.Rows(iRow).Item("VATType") = 1 Then
-                CouponClass = "V"
+                VATTypeMark = "V"
             Else
-                CouponClass = "E"
+                VATTypeMark = "E"
             End If
-            x = x.Append("<td align=""center"" class=""" + c_td + """>" + CouponClass + "</td>")
+            x = x.Append("<td align=""center"" class=""" + c_td + """>" + VATTypeMark + "</td>")
             x = x.Append("</tr>")
             n = n + 1
             ' The previous IDs are updated only after the row is written, so the break test on
@@ -443,7 +420,7 @@ Partial Public Class StReports
                 x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(TotalPriceBeforeVATAllGroup, "##,##0.00") + "</td>")
                 ' The grand discount is the line discounts plus the discount-column sums
                 ' across all groups.
-                x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(TotalPriceExcludeVATAllGroup + TotalDiscountPricePerDeptAllGroup, "##,##0.00") + "</td>")
+                x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(TotalLineDiscountAllGroup + TotalDiscountPricePerDeptAllGroup, "##,##0.00") + "</td>")
                 x = x.Append("<td align=""right"" class=""" + c_td + """>" + Format(GrandTotalPricePerGroupBeforeVAT, "##,##0.00") + "</td>")
                 x = x.Append("<td></td></tr>")
             End If
@@ -458,13 +435,13 @@ Partial Public Class StReports
         '***** Show Total *********'
         ShowSummary = False
         If ShowSummary Then
-            Dim dt6 As DataTable = objDB.List("select SUM(IF(a.TransactionVAT = 0,a.ServiceCharge+a.ServiceChargeVAT,a.ServiceCharge)) AS ServiceCharge, SUM(IF(a.TransactionVAT=0,0,a.ServiceChargeVAT)) AS ServiceChargeVAT from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0 AND SaleDate >= " + StartDate + " AND SaleDate < " + EndDate + w_Value, objCnn)
-            If Not IsDBNull(dt6.Rows(0).Item("ServiceCharge")) Then
-                TotalServiceCHarge = dt6.Rows(0).Item("ServiceCharge") + dt6.Rows(0).Item("ServiceChargeVAT")
-                ServiceCHargeVAT = dt6.Rows(0).Item("ServiceChargeVAT")
-                TotalVATAllGroup = TotalVATAllGroup + dt6.Rows(0).Item("ServiceChargeVAT")
-                GrandTotalPricePerGroupBeforeVAT = GrandTotalPricePerGroupBeforeVAT + (dt6.Rows(0).Item("ServiceCharge") + dt6.Rows(0).Item("ServiceChargeVAT"))
-                TotalValueAllGroup = TotalValueAllGroup + dt6.Rows(0).Item("ServiceCharge")
+            Dim dtServiceCharge As DataTable = objDB.List("select SUM(IF(a.TransactionVAT = 0,a.ServiceCharge+a.ServiceChargeVAT,a.ServiceCharge)) AS ServiceCharge, SUM(IF(a.TransactionVAT=0,0,a.ServiceChargeVAT)) AS ServiceChargeVAT from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0 AND SaleDate >= " + StartDate + " AND SaleDate < " + EndDate + ShopCriteria, objCnn)
+            If Not IsDBNull(dtServiceCharge.Rows(0).Item("ServiceCharge")) Then
+                TotalServiceCHarge = dtServiceCharge.Rows(0).Item("ServiceCharge") + dtServiceCharge.Rows(0).Item("ServiceChargeVAT")
+                ServiceCHargeVAT = dtServiceCharge.Rows(0).Item("ServiceChargeVAT")
+                TotalVATAllGroup = TotalVATAllGroup + dtServiceCharge.Rows(0).Item("ServiceChargeVAT")
+                GrandTotalPricePerGroupBeforeVAT = GrandTotalPricePerGroupBeforeVAT + (dtServiceCharge.Rows(0).Item("ServiceCharge") + dtServiceCharge.Rows(0).Item("ServiceChargeVAT"))
+                TotalValueAllGroup = TotalValueAllGroup + dtServiceCharge.Rows(0).Item("ServiceCharge")
             Else
                 TotalServiceCHarge = 0
             End If
@@ -480,7 +457,7 @@ Partial Public Class StReports
             x = x.Append("<tr bgColor=""white"">")
             x = x.Append("<td align=""right"" class=""smallText"">" + Format(TotalQtyAllGroup, "##,##0.0") + "</td>")
             x = x.Append("<td align=""right"" class=""smallText"">" + Format(TotalPriceBeforeVATAllGroup, "##,##0.00") + "</td>")
-            x = x.Append("<td align=""right"" class=""smallText"">" + Format(TotalPriceExcludeVATAllGroup + TotalDiscountPricePerDeptAllGroup, "##,##0.00") + "</td>")
+            x = x.Append("<td align=""right"" class=""smallText"">" + Format(TotalLineDiscountAllGroup + TotalDiscountPricePerDeptAllGroup, "##,##0.00") + "</td>")
             If DisplayReceiptVATableType = "V" Then
                 x = x.Append("<td align=""right"" class=""smallText"">" + Format(TotalServiceCHarge, "##,##0.00") + "</td>")
             Else
@@ -490,13 +467,13 @@ Partial Public Class StReports
             x = x.Append("</tr>")
             x = x.Append("</table>")
 
-            itemsPrice(0) = TotalPriceExcludeVATAllGroup + TotalDiscountPricePerDeptAllGroup
-            itemsPrice(1) = itemsPrice(1) + TotalPriceExcludeVATAllGroup
+            arrGrandTotalDiscDetail(0) = TotalLineDiscountAllGroup + TotalDiscountPricePerDeptAllGroup
+            arrGrandTotalDiscDetail(1) = arrGrandTotalDiscDetail(1) + TotalLineDiscountAllGroup
 
             'start summary groups'
-            Dim x1 As String
-            x1 = SaleReportSummary(SummaryResult, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, TotalVATAllGroup, GrandTotalPricePerGroupBeforeVAT, GrandTotalVATAndDiscount, PaymentResult, PayByCreditMoney, itemsPrice, True, False, objCnn)
-            x = x.Append(x1)
+            Dim SummaryHTML As String
+            SummaryHTML = SaleReportSummary(FinalSaleAmount, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, TotalVATAllGroup, GrandTotalPricePerGroupBeforeVAT, GrandTotalVoid, PaymentResult, PayByCreditMoney, arrGrandTotalDiscDetail, True, False, objCnn)
+            x = x.Append(SummaryHTML)
         End If
         ' grandTotal carries the same value as the net sale column of the Grand Total row.
         grandTotal = GrandTotalPricePerGroupBeforeVAT
