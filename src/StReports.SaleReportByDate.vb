@@ -26,7 +26,7 @@ Partial Public Class StReports
         Dim OldZoneStr As String
         Dim OldSessionID As Integer
         Dim OldZoneID As Integer
-        Dim Deposit As Double
+        Dim FinalSaleAmount As Double
         Dim HaveValue As Boolean
         Dim strD As String
         Dim cCateg As New BackOfficeClass.Configuration.CCategory
@@ -38,15 +38,15 @@ Partial Public Class StReports
         Dim ColumnsPosition As Integer
         Dim TotalTransactionDiscount As Double
         Dim TotalNotInRevenue() As Double
-        Dim PayMoreThanCash As Double
-        Dim GrandCash As Double
+        Dim GrandTotalPayDiscount As Double
+        Dim GrandTotalPrepaid As Double
         Dim FooterSummary As Double
         Dim FooterSummaryServiceCharge As Double
         Dim FooterSummaryServiceChargeVAT As Double
         Dim TotalVoucherNotInRevenueAmount As Double
         Dim FooterSummaryVAT As Double
         Dim ShopTotalTransactionVATable As Double
-        Dim SummaryPrepaid As Double
+        Dim GrandTotalVoid As Double
         Dim ShowPrepaidColumn As Boolean
         Dim ShowPrepaidDiscountColumn As Boolean
         Dim DocTypeHeader As String
@@ -56,7 +56,7 @@ Partial Public Class StReports
         Dim EnableNotInRevenue As Boolean
         Dim dtNotInRevenueType As DataTable
         Dim Str2 As StringBuilder
-        Dim Currency As String
+        Dim PayDiscountText As String
         Dim OldZoneSession As String
         Dim OldSessionID2 As Integer
         Dim OldZoneID2 As Integer
@@ -66,7 +66,7 @@ Partial Public Class StReports
         dtProperty = Pref.PropertyInfo(1, objCnn)
         Str2 = New StringBuilder
         Dim dtHeader As DataTable
-        Dim strGraph As String
+        Dim SummaryHTML As String
         Dim ReceiptIDfrontSystem As String 'using in frontsystem type.
         Dim SessionTotalCash As Double
         Dim SessionPayTypeTotal() As Double
@@ -88,7 +88,7 @@ Partial Public Class StReports
         Dim DocTypeHeader2 As String
         Dim PayStr As String
         Dim PaySum As Double
-        Dim PayMoreThanPrice As Double
+        Dim RowPayDiscount As Double
         Dim prepaidAmountByTrans As Double
         Dim TotalNotInRevenueAmount As Double
         Dim TotalValueNotInRevenue As Double
@@ -102,12 +102,12 @@ Partial Public Class StReports
         ShopTotalTransactionTotal = 0
         TotalTotalBill = 0
         ColumnsPosition = 0
-        SummaryPrepaid = 0
+        GrandTotalVoid = 0
         PaySum = 0
         prepaidAmountByTrans = 0
-        PayMoreThanPrice = 0
+        RowPayDiscount = 0
         TotalPayment = 0
-        PayMoreThanCash = 0
+        GrandTotalPayDiscount = 0
         ShopTotalTransactionVATable = 0
         ShowPrepaidColumn = False
         ShowPrepaidDiscountColumn = False
@@ -124,7 +124,6 @@ Partial Public Class StReports
         Dim TransactionSummary As Double
         Dim VoucherNotInRevenueAmount As Double
         Dim intdate As Integer
-        Dim RestKey As String
         Dim k As Integer
         Dim ZoneTotalCash As Double
         Dim ZonePayTypeTotal() As Double
@@ -414,9 +413,9 @@ Partial Public Class StReports
                         If ReceiptIDfrontSystem <> "-" Then
                             ' The link opens the bill detail page for this ComputerID and
                             ' TransactionID in a popup window.
-                            DateStr = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'BillDetails.aspx?ComputerID=" & dtTable.Rows(j).Item("ComputerID").ToString & "&ShopID=" & ShopID.ToString & "&TransactionID=" & dtTable.Rows(j).Item("TransactionID").ToString & "', '', 'width=750,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & ReceiptIDfrontSystem & "</a>" & RestKey & strD
+                            DateStr = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'BillDetails.aspx?ComputerID=" & dtTable.Rows(j).Item("ComputerID").ToString & "&ShopID=" & ShopID.ToString & "&TransactionID=" & dtTable.Rows(j).Item("TransactionID").ToString & "', '', 'width=750,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & ReceiptIDfrontSystem & "</a>" & strD
                         Else
-                            DateStr = ReceiptIDfrontSystem & RestKey
+                            DateStr = ReceiptIDfrontSystem
                         End If
                         rowGraph.Item("Description") = DateStr
                     Else
@@ -707,7 +706,7 @@ Partial Public Class StReports
             'Payment
             PaySum = 0
             prepaidAmountByTrans = 0
-            PayMoreThanPrice = 0
+            RowPayDiscount = 0
             ' For each pay type, the payments are scanned for rows with the same PayTypeID and the
             ' same KeyColumn value, compared as text. Each match appends its own cell, so the cells
             ' line up with the pay type columns only when there is at most one payment row per pay
@@ -719,7 +718,7 @@ Partial Public Class StReports
                     If PayTypeData.Rows(cnt).Item("PayTypeID") = PayTypeList.Rows(i).Item("PayTypeID") _
                     And dtTable.Rows(j).Item(KeyColumn).ToString = PayTypeData.Rows(cnt).Item(KeyColumn).ToString Then
                         ' Payments of a receipt whose status is not 2 are shown in red but kept
-                        ' out of every total. PaySum and PayMoreThanPrice still include them,
+                        ' out of every total. PaySum and RowPayDiscount still include them,
                         ' which is why the difference cell below prints a dash for such receipts.
                         If DisplayReceipt Then
                             If dtTable.Rows(j).Item("TransactionStatusID") = 2 Then
@@ -759,7 +758,7 @@ Partial Public Class StReports
                         End If
                         ' TotalPayDiscount is summed for the net column and, when above zero, is
                         ' shown after a slash in the cell, e.g. 100.00/5.00.
-                        PayMoreThanPrice = PayMoreThanPrice + PayTypeData.Rows(cnt).Item("TotalPayDiscount")
+                        RowPayDiscount = RowPayDiscount + PayTypeData.Rows(cnt).Item("TotalPayDiscount")
                         PaySum = PaySum + PayTypeData.Rows(cnt).Item("TotalPay")
                         HaveValue = True
                     End If
@@ -816,7 +815,7 @@ Partial Public Class StReports
             ' amounts, plus package use. For example, 600.00 - 30.00 - 50.00 + 20.00 = 540.00.
             ' When EnableNotInRevenue is off, the last two terms stay zero.
             If ShowPrepaidDiscountColumn Then
-                Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(PaySum - PayMoreThanPrice - TotalValueNotInRevenue + VoucherNotInRevenueAmount, "##,##0.00") & "</td>")
+                Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(PaySum - RowPayDiscount - TotalValueNotInRevenue + VoucherNotInRevenueAmount, "##,##0.00") & "</td>")
             End If
             If ShowPrepaidColumn Then
                 If prepaidAmountByTrans > 0 Then
@@ -912,7 +911,7 @@ Partial Public Class StReports
         End If
 
         '*****display Total Amount
-        GrandCash = 0
+        GrandTotalPrepaid = 0
         Str2.Append("<tr bgColor=""#ebebeb"">")
         If DisplayReceipt And DiscountTypeIsLineItemLevel Then
             Str2.Append("<td align=""right"" colspan=""2"" class=""smallText"">Grand Total</td>")
@@ -943,41 +942,41 @@ Partial Public Class StReports
             Str2.Append("<td align=""right"" class=""smallText"">" & Format(ShopTotalTransactionTotal, "##,##0.00") & "</td>")
         End If
 
-        ' GrandCash ends up as the total of the pay types whose IsSale is not 1, which is the
-        ' prepaid amount, and it feeds the prepaid footer cells.
+        ' GrandTotalPrepaid ends up as the total of the pay types whose IsSale is not 1, which is
+        ' the prepaid amount, and it feeds the prepaid footer cells.
         For i = 0 To PayTypeList.Rows.Count - 1
             If PayTypeList.Rows(i).Item("IsSale") = 1 Then
                 PayStr = "smallText"
             Else
                 PayStr = "smallText"
-                GrandCash = GrandCash + ShopTotalPayTypeTotal(i)
+                GrandTotalPrepaid = GrandTotalPrepaid + ShopTotalPayTypeTotal(i)
             End If
-            ' PayMoreThanCash sums the pay discounts of all pay types for the footer net cell.
-            PayMoreThanCash = PayMoreThanCash + ShopTotalPayTypeDiscountTotal(i)
+            ' GrandTotalPayDiscount sums the pay discounts of all pay types for the footer net cell.
+            GrandTotalPayDiscount = GrandTotalPayDiscount + ShopTotalPayTypeDiscountTotal(i)
             If ShopTotalPayTypeDiscountTotal(i) > 0 Then
-                Currency = "/" & Format(ShopTotalPayTypeDiscountTotal(i), "##,##0.00")
+                PayDiscountText = "/" & Format(ShopTotalPayTypeDiscountTotal(i), "##,##0.00")
             Else
-                Currency = ""
+                PayDiscountText = ""
             End If
             If (PayTypeList.Rows(i).Item("PayTypeID") = 7 Or (PayTypeList.Rows(i).Item("PayTypeID") >= 10 And PayTypeList.Rows(i).Item("IsSale") = 1 And PayTypeList.Rows(i).Item("IsOtherReceipt") = 0)) Then
 
-                Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(ShopTotalPayTypeTotal(i), "##,##0.00") & Currency & "</td>")
+                Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(ShopTotalPayTypeTotal(i), "##,##0.00") & PayDiscountText & "</td>")
 
             Else
                 If PayTypeList.Rows(i).Item("PayTypeID") = 2 Then
-                    Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(ShopTotalPayTypeTotal(i), "##,##0.00") & Currency & "</td>")
+                    Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(ShopTotalPayTypeTotal(i), "##,##0.00") & PayDiscountText & "</td>")
 
                 ElseIf PayTypeList.Rows(i).Item("PayTypeID") = 5 Then
-                    Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(ShopTotalPayTypeTotal(i), "##,##0.00") & Currency & "</td>")
+                    Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(ShopTotalPayTypeTotal(i), "##,##0.00") & PayDiscountText & "</td>")
 
                 ElseIf PayTypeList.Rows(i).Item("PayTypeID") = 3 Then
-                    Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(ShopTotalPayTypeTotal(i), "##,##0.00") & Currency & "</td>")
+                    Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(ShopTotalPayTypeTotal(i), "##,##0.00") & PayDiscountText & "</td>")
 
                 ElseIf PayTypeList.Rows(i).Item("PayTypeID") = 9 Then
-                    Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(ShopTotalPayTypeTotal(i), "##,##0.00") & Currency & "</td>")
+                    Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(ShopTotalPayTypeTotal(i), "##,##0.00") & PayDiscountText & "</td>")
 
                 Else
-                    Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(ShopTotalPayTypeTotal(i), "##,##0.00") & Currency & "</td>")
+                    Str2.Append("<td align=""right"" class=""" & PayStr & """>" & Format(ShopTotalPayTypeTotal(i), "##,##0.00") & PayDiscountText & "</td>")
 
                 End If
             End If
@@ -1021,17 +1020,17 @@ Partial Public Class StReports
             ' The footer net cell uses the same formula as the row net column, applied to the
             ' whole report. It is built only from counted payments, so in receipt mode voided
             ' receipts drop out here even though their row cells still show figures.
-            Str2.Append("<td align=""right"" class=""smallText"">" & Format(TotalPayment - PayMoreThanCash - TotalNotInRevenueAmount + TotalVoucherNotInRevenueAmount, "##,##0.00") & "</td>")
+            Str2.Append("<td align=""right"" class=""smallText"">" & Format(TotalPayment - GrandTotalPayDiscount - TotalNotInRevenueAmount + TotalVoucherNotInRevenueAmount, "##,##0.00") & "</td>")
         End If
 
         If ShowPrepaidColumn Then
-            If GrandCash > 0 Then
-                Str2.Append("<td align=""right"" class=""smallText"">" & Format(GrandCash, "##,##0.00") & "</td>")
+            If GrandTotalPrepaid > 0 Then
+                Str2.Append("<td align=""right"" class=""smallText"">" & Format(GrandTotalPrepaid, "##,##0.00") & "</td>")
             Else
                 Str2.Append("<td align=""right"" class=""smallText"">-</td>")
             End If
             ' This is the amount paid by non-prepaid pay types: total paid less prepaid.
-            Str2.Append("<td align=""right"" class=""smallText"">" & Format(TotalPayment - GrandCash, "##,##0.00") & "</td>")
+            Str2.Append("<td align=""right"" class=""smallText"">" & Format(TotalPayment - GrandTotalPrepaid, "##,##0.00") & "</td>")
         End If
 
         Str2.Append("</tr>")
@@ -1040,10 +1039,10 @@ Partial Public Class StReports
 
         ' Slot 0 receives the counted total discount only now, after every row has been added.
         GraphTotalNumberAndValue(0) = TotalTransactionDiscount
-        strGraph = SaleReportSummary(Deposit, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, FooterSummaryVAT, ShopTotalTransactionTotal, SummaryPrepaid, _
+        SummaryHTML = SaleReportSummary(FinalSaleAmount, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, FooterSummaryVAT, ShopTotalTransactionTotal, GrandTotalVoid, _
         PaymentResult, PayByCreditMoney, GraphTotalNumberAndValue, True, False, objCnn)
         ' The summary markup is appended after the closing table tag.
-        Str2.Append(strGraph)
+        Str2.Append(SummaryHTML)
 
         Return Str2.ToString
     End Function
