@@ -12,20 +12,18 @@ Partial Public Class StReports
 
         Dim i, TID, CID, OID As Int32
         Dim j, k As Int32
-        Dim Row As String
-        Dim detailVAT, ReceiptNumber, ProductPrice, TotalRow As Double
+        Dim ProductNameSuffix As String
+        Dim detailVAT, ProductPrice, TotalRow As Double
         Dim PayTypeName, RowColor, DocHeader, Header, InvCode, MemberName As String
-        Dim i1, i2, i3 As String
-        Dim s1, s2, s3, PayInfo, DocumentTypeHeader As String
+        Dim PayDetailIDs, ComputerIDs, TransactionIDs As String
+        Dim PayDetailIDKey, ComputerIDKey, TransactionIDKey, PayInfo, DocumentTypeHeader As String
         Dim DocumentTypeHeader2, FullTaxInvoiceDocumentTypeHeader As String
         Dim CBSmallTextClass As String
         Dim StrExcempt, ItemPromotion, VATString As String
-        Dim SaleDate As Date
 
         Dim TotalAmount, TotalPrice, TotalDiscount, TotalVatableSale, TotalNaRefundVatableSale, TotalVatableInclAmount, SumProductVATMinusForPaidBy As Double
-        Dim GrandTotalPriceTmp, TempTotalDetailVAT, GrandTotalDiscountTmp, GrandTotalBeforeVATTmp, SumNaRefundVatableSale, GrandTotalTmp, TempServiceCharge As Double
         Dim GrandVatableIncl, GrandTotalDetailVAT, GrandTotalDiscount, TotalVatableSaleTmp, GrandTotalRefund, GrandTotalPrice, GrandTotalServiceCharge, SumServiceChargeVAT, GrandVatable As Double
-        Dim SumVoidAmount, SumCouponDiscountVAT As Double
+        Dim FinalSaleAmount, GrandTotalVoid As Double
         Dim RefundServiceChargeVAT As Double = 0
 
         Dim dtTable1, dtTable2, dtFullTax As DataTable
@@ -44,7 +42,6 @@ Partial Public Class StReports
 
         TotalPrice = 0 : SumProductVATMinusForPaidBy = 0 : TotalDiscount = 0 : TotalVatableSale = 0
         TotalNaRefundVatableSale = 0 : TotalVatableInclAmount = 0
-        GrandTotalPriceTmp = 0 : TempTotalDetailVAT = 0 : GrandTotalDiscountTmp = 0 : GrandTotalBeforeVATTmp = 0 : SumNaRefundVatableSale = 0 : GrandTotalTmp = 0 : TempServiceCharge = 0
         TotalAmount = 0
         GrandVatableIncl = 0 : GrandTotalDetailVAT = 0 : GrandTotalDiscount = 0 : TotalVatableSaleTmp = 0 : GrandTotalRefund = 0 : GrandTotalPrice = 0
         GrandTotalServiceCharge = 0 : SumServiceChargeVAT = 0 : GrandVatable = 0
@@ -80,13 +77,13 @@ Partial Public Class StReports
             VATString = "E"
         End If
 
-        i1 = ","
-        i2 = ","
-        i3 = ","
+        PayDetailIDs = ","
+        ComputerIDs = ","
+        TransactionIDs = ","
 
 
         ''''''''''''''''''''''''''''''''''''''''''
-        ' Adding FullTaxInvoice
+        ' Full tax invoice header
         ''''''''''''''''''''''''''''''''''''''''''
 
         'Related Document Type Header
@@ -217,7 +214,7 @@ Partial Public Class StReports
 
                         OrderHTML = OrderHTML.Append(PayInfo)
                         '''''''''''''''''''''''''''''''
-                        ' NEW ADDED PROMOTION Paid By Voucher
+                        ' Promotion info and the vouchers paid
                         '''''''''''''''''''''''''''''''
                         ItemPromotion = ""
                         ' Promotion and voucher details are looked up only when the receipt
@@ -268,7 +265,7 @@ Partial Public Class StReports
                         End If
 
                         '''''''''''''''''''''''''''''
-                        ' New Line View Created By, Voided By
+                        ' Received by and voided by
                         '''''''''''''''''''''''''''''
                         ReceivedBy = ""
                         If Not IsDBNull(dtTable.Rows(k - 1).Item("ReceivedBy")) Then
@@ -279,14 +276,6 @@ Partial Public Class StReports
                         End If
                         OrderHTML = OrderHTML.Append("<tr bgColor=""" + RowColor + """><td></td>")
                         OrderHTML = OrderHTML.Append("<td colspan=""10"" align=""left"" class=""" + CBSmallTextClass + """>" + ReceivedBy + "</td></tr>")
-
-                        GrandTotalPriceTmp += TotalPrice
-                        TempTotalDetailVAT += SumProductVATMinusForPaidBy
-                        GrandTotalDiscountTmp += TotalDiscount
-                        TempServiceCharge = TempServiceCharge + dtTable.Rows(k - 1).Item("ServiceCharge")
-                        GrandTotalTmp += TotalVatableInclAmount
-                        GrandTotalBeforeVATTmp += TotalVatableSale
-                        SumNaRefundVatableSale += TotalNaRefundVatableSale
                     End If
 
                     If RowColor = "white" Then
@@ -368,9 +357,9 @@ Partial Public Class StReports
                     TotalAmount = 0
                     TotalPrice = 0
 
-                    i1 = ","
-                    i2 = ","
-                    i3 = ","
+                    PayDetailIDs = ","
+                    ComputerIDs = ","
+                    TransactionIDs = ","
 
 
                     PayInfo = ""
@@ -397,15 +386,15 @@ Partial Public Class StReports
                     OrderHTML = OrderHTML.Append("<td align=""left"" class=""" + CBSmallTextClass + """>-</td>")
                 End If
                 If dtTable.Rows(k).Item("ProductSettype") < 0 Then
-                    Row = "**"
+                    ProductNameSuffix = "**"
                 Else
-                    Row = ""
+                    ProductNameSuffix = ""
                 End If
                 If dtTable.Rows(k).Item("OrderStatusID") = 3 Then
-                    Row = Row + " (Voided)"
+                    ProductNameSuffix = ProductNameSuffix + " (Voided)"
                 End If
                 If Not IsDBNull(dtTable.Rows(k).Item("ProductName")) Then
-                    OrderHTML = OrderHTML.Append("<td align=""left"" class=""" + CBSmallTextClass + """>" & EncodeReportText(dtTable.Rows(k).Item("ProductName")) + Row & "</td>")
+                    OrderHTML = OrderHTML.Append("<td align=""left"" class=""" + CBSmallTextClass + """>" & EncodeReportText(dtTable.Rows(k).Item("ProductName")) + ProductNameSuffix & "</td>")
                 Else
                     If Not IsDBNull(dtTable.Rows(k).Item("OtherFoodName")) Then
                         OrderHTML = OrderHTML.Append("<td align=""left"" class=""" + CBSmallTextClass + """>" & EncodeReportText(dtTable.Rows(k).Item("OtherFoodName")) & "</td>")
@@ -560,11 +549,6 @@ Partial Public Class StReports
 
                 'Vatable
                 If Not IsDBNull(dtTable.Rows(k).Item("SalePriceBeforeVAT")) Then
-                    If Not IsDBNull(dtTable.Rows(k).Item("ProductVAT")) Then
-                        ReceiptNumber = dtTable.Rows(k).Item("ProductVAT") - Math.Round(dtTable.Rows(k).Item("ProductVAT"), 2) 'rounding to avoid rounding error.
-                    Else
-                        ReceiptNumber = 0
-                    End If
                     TotalVatableSale += dtTable.Rows(k).Item("SalePriceBeforeVAT")
                     If dtTable.Rows(k).Item("TransactionStatusID") = 2 Then
                         TotalVatableSaleTmp += dtTable.Rows(k).Item("SalePriceBeforeVAT")
@@ -613,14 +597,14 @@ Partial Public Class StReports
             '------------------------------------------------------------
             ' WHERE clause (according to see if there is any duplicate rows)
             '------------------------------------------------------------
-            s1 = "," + dtTable.Rows(k).Item("PayDetailID").ToString + ","
-            s2 = "," + dtTable.Rows(k).Item("ComputerID").ToString + ","
-            s3 = "," + dtTable.Rows(k).Item("TransactionID").ToString + ","
+            PayDetailIDKey = "," + dtTable.Rows(k).Item("PayDetailID").ToString + ","
+            ComputerIDKey = "," + dtTable.Rows(k).Item("ComputerID").ToString + ","
+            TransactionIDKey = "," + dtTable.Rows(k).Item("TransactionID").ToString + ","
 
             ' A payment row is skipped only when its PayDetailID, ComputerID and TransactionID
             ' each already appear in their own list. This keeps a payment that repeats across
             ' the order lines of one receipt from being listed or inserted twice.
-            If Not (Not i1.IndexOf(s1) = -1 And Not i2.IndexOf(s2) = -1 And Not i3.IndexOf(s3) = -1) Then
+            If Not (Not PayDetailIDs.IndexOf(PayDetailIDKey) = -1 And Not ComputerIDs.IndexOf(ComputerIDKey) = -1 And Not TransactionIDs.IndexOf(TransactionIDKey) = -1) Then
 
                 PayTypeName = ""
                 If dtTable.Rows(k).Item("PayTypeID") = 2 Then 'Credit Card
@@ -643,9 +627,9 @@ Partial Public Class StReports
                 If dtTable.Rows(k).Item("TransactionStatusID") = 2 Then
                     CBSmallTextClass = "smallText"
                 End If
-                i1 = i1 + dtTable.Rows(k).Item("PayDetailID").ToString + ","
-                i2 = i2 + dtTable.Rows(k).Item("ComputerID").ToString + ","
-                i3 = i3 + dtTable.Rows(k).Item("TransactionID").ToString + ","
+                PayDetailIDs = PayDetailIDs + dtTable.Rows(k).Item("PayDetailID").ToString + ","
+                ComputerIDs = ComputerIDs + dtTable.Rows(k).Item("ComputerID").ToString + ","
+                TransactionIDs = TransactionIDs + dtTable.Rows(k).Item("TransactionID").ToString + ","
 
                 ' Payment rows are buffered in PayInfo and written when the receipt closes,
                 ' below the VAT rows. They are not written here, between the item lines.
@@ -686,7 +670,6 @@ Partial Public Class StReports
             TID = dtTable.Rows(k).Item("TID")
             CID = dtTable.Rows(k).Item("CID")
             OID = dtTable.Rows(k).Item("OID")
-            SaleDate = dtTable.Rows(k).Item("SaleDate")
 
 
         Next k
@@ -782,7 +765,7 @@ Partial Public Class StReports
 
             OrderHTML = OrderHTML.Append(PayInfo)
             '''''''''''''''''''''''''''''
-            ' NEW ADDED PROMOTION Paid By Voucher
+            ' Promotion info and the vouchers paid
             '''''''''''''''''''''''''''''
             ItemPromotion = ""
             ' Here the promotion lookup runs only when the discount total is greater than
@@ -826,7 +809,7 @@ Partial Public Class StReports
             End If
 
             '''''''''''''''''''''''''''''
-            ' New Line View Created By, Voided By
+            ' Received by and voided by
             '''''''''''''''''''''''''''''
             ReceivedBy = ""
             If Not IsDBNull(dtTable.Rows(k - 1).Item("ReceivedBy")) Then
@@ -890,7 +873,7 @@ Partial Public Class StReports
         OrderHTML = OrderHTML.Append("</table>")
 
         '''''''''''''''''''''''''''''''''''''
-        ' MUST BE INSERTED BEFORE GRAND TOTAL
+        ' Payment and discount summaries
         '''''''''''''''''''''''''''''''''''''
         If DisplaySummary = True Then
             Dim dtDummyPayment As DataTable
@@ -902,7 +885,7 @@ Partial Public Class StReports
             ' slot 0 gets the full discount total shown in the totals table.
             arrGrandTotalDiscDetail(1) += GrandTotalDetailVAT
             arrGrandTotalDiscDetail(0) = GrandTotalDetailVAT + GrandTotalDiscount
-            SaleDetails = SaleReportSummary(SumVoidAmount, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, GrandTotalRefund, GrandTotalPrice, SumCouponDiscountVAT, dtDummyPayment, PayByCreditMoney, arrGrandTotalDiscDetail, True, False, objCnn)
+            SaleDetails = SaleReportSummary(FinalSaleAmount, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, GrandTotalRefund, GrandTotalPrice, GrandTotalVoid, dtDummyPayment, PayByCreditMoney, arrGrandTotalDiscDetail, True, False, objCnn)
             OrderHTML = OrderHTML.Append(SaleDetails)
             ' DummyPayment is dropped only after SaleReportSummary has read it, and only when
             ' DisplaySummary is True.
