@@ -4,7 +4,7 @@ Partial Public Class StReports
     Function SaleReports(ByVal ProductGroupIDList As String, ByVal ZoneID As String, ByRef PayTypeList As DataTable, ByRef outputString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByRef GraphData As DataSet, ByVal ShowSummary As Boolean, ByVal GrayBGColor As String, ByVal AdminBGColor As String, _
     ByVal LangID As Integer, ByVal ViewOption As Integer, ByVal ReportByBill As Boolean, ByVal ReportByProduct As Boolean, ByVal ReportByTime As Boolean, ByVal GroupByParam As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal TransactionID As Integer, ByVal ComputerID As Integer, ByVal DisplaySummary As Boolean, ByVal ExpandReceipt As Boolean, ByVal DisplayGraph As Boolean, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As String
         Dim Criteria As String = ""
-        Dim Branch, StrVoucher, DummyTable As String
+        Dim Branch, NotInRevenueColumns, DummyTable As String
         Dim objAll As DataTable
         Dim objPre As BackOfficeClass.Configuration.CPreferences
         Dim i As Integer
@@ -109,7 +109,7 @@ Partial Public Class StReports
         PayTypeList = GetSalePayType(ShopIDList, StartDate, EndDate, objCnn)
 
         DummyTable = ""
-        StrVoucher = ""
+        NotInRevenueColumns = ""
 
         If ReportByProduct = True Or (ReportByProduct = False And ViewOption = 0 And ExpandReceipt = True) Then
             SQL = "select a.TransactionID,a.ComputerID,b.VATType,NoCustomer,SUM(c.SalePrice) AS TotalExcludePrice" & _
@@ -277,9 +277,9 @@ Partial Public Class StReports
             objDB.sqlExecute("insert into DummyUsedPackage " & SQL, objCnn)
 
             If ReportByOfferCoupon = True Then
-                StrVoucher &= ",r.TotalNotInRevenue1,r1.TotalNotInRevenue2,TotalUsedPackage"
+                NotInRevenueColumns &= ",r.TotalNotInRevenue1,r1.TotalNotInRevenue2,TotalUsedPackage"
             Else
-                StrVoucher &= ",SUM(r.TotalNotInRevenue1) AS TotalNotInRevenue1,SUM(r1.TotalNotInRevenue2) AS TotalNotInRevenue2,SUM(up.TotalUsedPackage) AS TotalUsedPackage"
+                NotInRevenueColumns &= ",SUM(r.TotalNotInRevenue1) AS TotalNotInRevenue1,SUM(r1.TotalNotInRevenue2) AS TotalNotInRevenue2,SUM(up.TotalUsedPackage) AS TotalUsedPackage"
             End If
 
             DummyTable &= " left outer join DummyProductRevenue r ON a.TransactionID=r.TransactionID AND a.ComputerID=r.ComputerID" & _
@@ -300,7 +300,7 @@ Partial Public Class StReports
             ",SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount,SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount" & _
             ",SUM(c.PricePromotionDiscount) AS PricePromotionDiscount,a.TableID,t.TableNumber,t.TableName,tz.ZoneID,tz.ZoneName" & _
             ",a.SessionID,ss.OpenSessionDateTime,ss.CloseSessionDateTime" & _
-            StrVoucher & " FROM OrderTransaction" & Branch & " a inner join DummySaleSummary c" & _
+            NotInRevenueColumns & " FROM OrderTransaction" & Branch & " a inner join DummySaleSummary c" & _
             " ON a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND (a.CloseComputerID=dt.ComputerID OR a.ShopID=dt.ShopID)" & _
             " left outer join OrderTransactionFullTaxInvoice" & Branch & " ft ON a.TransactionID=ft.TransactionID AND a.ComputerID=ft.ComputerID" & _
             " left outer join DummyDocType dt1 ON ft.DocType=dt1.DocumentTypeID AND ft.ComputerID=dt1.ComputerID" & _
@@ -324,7 +324,7 @@ Partial Public Class StReports
                 ",SUM(a.ServiceChargeVAT) AS ServiceChargeVAT,SUM(c.Amount) AS Amount,SUM(c.Price) AS Price" & _
                 ",SUM(c.RetailPrice) AS RetailPrice, SUM(c.SalePrice) AS SalePrice,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount" & _
                 ",SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount" & _
-                ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & StrVoucher & _
+                ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & NotInRevenueColumns & _
                 " FROM (OrderTransaction" & Branch & " a, DummySaleSummary c) " & DummyTable & _
                 " where a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID" & _
                 " group by WEEKDAY(a.SaleDate) Order By WEEKDAY(a.SaleDate)"
@@ -338,7 +338,7 @@ Partial Public Class StReports
                     ",SUM(a.ServiceChargeVAT) AS ServiceChargeVAT,SUM(c.Amount) AS Amount,SUM(c.Price) AS Price" & _
                     ",SUM(c.RetailPrice) AS RetailPrice, SUM(c.SalePrice) AS SalePrice,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount" & _
                     ",SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount" & _
-                    ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & StrVoucher & _
+                    ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & NotInRevenueColumns & _
                     " FROM (OrderTransaction" & Branch & " a, DummySaleSummary c) " & DummyTable & _
                     " where a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID" & _
                     " group by HOUR(a.OpenTime) Order By HOUR(a.OpenTime)"
@@ -373,7 +373,7 @@ Partial Public Class StReports
                 ",SUM(a.ServiceChargeVAT) AS ServiceChargeVAT,SUM(c.Amount) AS Amount,SUM(c.Price) AS Price" & _
                 ",SUM(c.RetailPrice) AS RetailPrice, SUM(c.SalePrice) AS SalePrice,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount" & _
                 ",SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount" & _
-                ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & StrVoucher & _
+                ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & NotInRevenueColumns & _
                 " FROM OrderTransaction" & Branch & " a inner join DummySaleSummary c ON a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID " & DummyTable & _
                 " left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID" & _
                 " left outer join TableNo tb ON a.TableID=tb.TableID" & _
@@ -393,7 +393,7 @@ Partial Public Class StReports
                 ",SUM(a.ServiceChargeVAT) AS ServiceChargeVAT,SUM(c.Amount) AS Amount,SUM(c.Price) AS Price" & _
                 ",SUM(c.RetailPrice) AS RetailPrice, SUM(c.SalePrice) AS SalePrice,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount" & _
                 ",SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount" & _
-                ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & StrVoucher & _
+                ",SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" & NotInRevenueColumns & _
                 " FROM OrderTransaction" & Branch & " a inner join DummySaleSummary c" & _
                 " ON a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID " & DummyTable & _
                 " left outer join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID left outer join TableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID left outer join DummySession ds ON ss.SessionID=ds.SessionID AND ss.ComputerID=ds.ComputerID" & _
